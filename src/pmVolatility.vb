@@ -85,7 +85,7 @@ Public Class pmVolatility : Inherits pmRankingBase
 
                 'Calculate Variance
                 For i As Integer = 0 To iPeriod - 1
-                    dSquareSum += dLogVal(i) * dLogVal(i)
+                    dSquareSum += (dLogVal(i) - dSum) * (dLogVal(i) - dSum)
                 Next
                 ' This divides by iPeriod, not iPeriod - 1.
                 dVariance = dSquareSum / iPeriod

@@ -1,7 +1,7 @@
 Public Class pmVolatilityTests
 
-    ' Closes 100, 110, 99 with Period 2: Sqrt((Log(1.1)^2 + Log(0.9)^2) / 2) * Sqrt(365) * 252 / 365.
-    Private ReadOnly dExpected As Double = Math.Sqrt((Math.Log(1.1) ^ 2 + Math.Log(0.9) ^ 2) / 2) * Math.Sqrt(365) * 252 / 365
+    ' Closes 100, 110, 99 with Period 2: Log(1.1) and Log(0.9) each lie (Log(1.1) - Log(0.9)) / 2 from their mean.
+    Private ReadOnly dExpected As Double = (Math.Log(1.1) - Math.Log(0.9)) / 2 * Math.Sqrt(365) * 252 / 365
 
     Private Function NewRanker(ParamArray dCloses() As Double) As pmVolatility.pmVolatility
         Dim oRanker As New pmVolatility.pmVolatility

@@ -27,10 +27,16 @@ Public Module pmLib
     Public Function VolatilityStandardDeviation(lstBars As List(Of pmBar), iPeriod As Integer, bAnnualise As Boolean, sPriceChoice As String, iOffset As Integer) As Double
         Dim iLast As Integer = lstBars.Count - 1 - iOffset
         If iLast < iPeriod Then Return 0
-        Dim dSquareSum As Double = 0.0
+        Dim dLogVal(iPeriod - 1) As Double
+        Dim dMean As Double = 0.0
         For i As Integer = 0 To iPeriod - 1
-            Dim dLogVal As Double = Math.Log(BarPrice(lstBars(iLast - i), sPriceChoice) / BarPrice(lstBars(iLast - i - 1), sPriceChoice))
-            dSquareSum += dLogVal * dLogVal
+            dLogVal(i) = Math.Log(BarPrice(lstBars(iLast - i), sPriceChoice) / BarPrice(lstBars(iLast - i - 1), sPriceChoice))
+            dMean += dLogVal(i)
+        Next
+        dMean /= iPeriod
+        Dim dSquareSum As Double = 0.0
+        For Each dLog As Double In dLogVal
+            dSquareSum += (dLog - dMean) * (dLog - dMean)
         Next
         Dim dVariance As Double = dSquareSum / iPeriod
         Dim dStandardDev As Double = If(dVariance > 0, Math.Sqrt(dVariance), 0.0)
