@@ -101,7 +101,6 @@ Public Class pmVolatility : Inherits pmRankingBase
 
                 'Adjust by sqrt(365) * (252 or 256) / 365
                 Dim dVol As Double
-                dVol = 0.0
                 ' Sqrt(365) * 252 / 365 = 19.105 * 0.6904, which is about 13.19.
                 dVol = Math.Sqrt(365) * (252) / 365
                 ' This product is only logged; the ranking value comes from pmLib above.
